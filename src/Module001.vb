@@ -52,6 +52,7 @@ Module Module001
 
         If Not ErrMsg Is Nothing Then
             MessageBox.Show(ErrMsg)
+            hlDB.Close()
             Exit Sub
         End If
 
@@ -177,11 +178,11 @@ Module Module001
             With Tbl
                 .Name = "illust"
                 With .Columns
-                    .Append("doc", ADOX.DataTypeEnum.adVarWChar, 30)
-                    .Append("name", ADOX.DataTypeEnum.adVarWChar, 50)
+                    .Append("doc", ADOX.DataTypeEnum.adVarWChar, 255)
+                    .Append("name", ADOX.DataTypeEnum.adVarWChar, 255)
                     .Append("hash", ADOX.DataTypeEnum.adVarWChar, 255)
                     .Append("path", ADOX.DataTypeEnum.adLongVarWChar)
-                    .Append("rename", ADOX.DataTypeEnum.adVarWChar, 50)
+                    .Append("rename", ADOX.DataTypeEnum.adVarWChar, 255)
                     .Append("flag", ADOX.DataTypeEnum.adBoolean)
                 End With
             End With
@@ -218,6 +219,7 @@ Module Module001
     Sub Remove_copyillustname(ByVal cmd As OleDbCommand, ByVal cmd2 As OleDbCommand)
         ' Starting value before any name has been kept.
         Dim illName As String = "*"
+        Dim illHash As String = Nothing
 
         'renameフィールドをリセット
         OleSQLCmd(cmd, "UPDATE illust SET rename = '', flag = false")
@@ -226,12 +228,12 @@ Module Module001
         cmd2.CommandText = "SELECT name, hash FROM illust ORDER BY hash ASC, name ASC"
         Dim myReader As OleDbDataReader = cmd2.ExecuteReader()
 
-        ' Rows arrive sorted by hash, then name. A name that contains the last kept name gets that
-        ' name as rename and flag true, which marks it as a copy; any other name becomes the new
-        ' kept name. The kept name is not reset when the hash changes. Example: "logo" then "logo
-        ' copy" gives both rows rename "logo", and only "logo copy" is flagged.
+        ' Rows arrive sorted by hash, then name. A name that contains the last kept name and has its
+        ' hash gets that name as rename and flag true, which marks it as a copy; any other name
+        ' becomes the new kept name. Example: "logo" then "logo copy" of the same content gives both
+        ' rows rename "logo", and only "logo copy" is flagged.
         While myReader.Read()
-            If Trim(CStr(myReader("name"))).IndexOf(illName) <> -1 Then
+            If Trim(CStr(myReader("name"))).IndexOf(illName) <> -1 AndAlso Trim(CStr(myReader("hash"))) = illHash Then
                 If illName <> Trim(CStr(myReader("name"))) Then
                     ' OLE DB parameters are positional, so they must be added in the order of the
                     ' ? marks; the @ names are ignored. The update runs on cmd because cmd2 is
@@ -245,6 +247,7 @@ Module Module001
                 End If
             Else
                 illName = Trim(CStr(myReader("name")))
+                illHash = Trim(CStr(myReader("hash")))
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@rename", illName)
                 cmd.Parameters.AddWithValue("@name", myReader("name"))
@@ -269,12 +272,13 @@ Module Module001
         Dim myReader As OleDbDataReader = cmd.ExecuteReader()
         While myReader.Read()
             ' A file already in Links with the same name and hash counts as copied. One with a
-            ' different hash is not overwritten; it is reported instead.
+            ' different hash is not overwritten; it is reported instead. A missing source file is not
+            ' copied, so its links stay as they are.
             If File.Exists(illFolderPath & "\" & Path.GetFileName(CStr(myReader("path")))) Then
                 If Trim(CStr(myReader("hash"))) <> Trim(GetMD5(illFolderPath & "\" & Path.GetFileName(CStr(myReader("path"))))) Then
                     Copy_illFile_ReLink = Copy_illFile_ReLink & "･" & Trim(myReader("name").ToString) & "と内容の異なる同名のデータが存在します。" & Doc_of_illfile(CStr(myReader("path")), cmd2) & Chr(13) & Chr(10)
                 End If
-            Else
+            ElseIf File.Exists(CStr(myReader("path"))) Then
                 File.Copy(myReader("path").ToString, illFolderPath & "\" & Path.GetFileName(CStr(myReader("path"))))
             End If
         End While

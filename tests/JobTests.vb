@@ -3,8 +3,8 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports IDApplication001
 
-' Each test makes a stand-in book in a temp folder: book.indb with ch1.indd (logo.eps, photo.tif)
-' and ch2.indd (logo copy.eps, which holds logo.eps's bytes, and map.eps).
+' Each test makes a stand-in book in a temp folder: book.indb with ch1.indd (logo.eps, photo.tif and
+' gone.eps, whose file is missing) and ch2.indd (logo copy.eps, which holds logo.eps's bytes, and map.eps).
 Public Class JobTests
     Implements IDisposable
 
@@ -21,7 +21,7 @@ Public Class JobTests
         File.WriteAllText(InBook("logo copy.eps"), "%!PS logo")
         File.WriteAllText(InBook("map.eps"), "%!PS map")
         File.WriteAllText(InBook("photo.tif"), "TIFF")
-        File.WriteAllLines(InBook("ch1.indd"), {InBook("logo.eps"), InBook("photo.tif")})
+        File.WriteAllLines(InBook("ch1.indd"), {InBook("logo.eps"), InBook("photo.tif"), InBook("gone.eps")})
         File.WriteAllLines(InBook("ch2.indd"), {InBook("logo copy.eps"), InBook("map.eps")})
         File.WriteAllLines(InBook("book.indb"), {InBook("ch1.indd"), InBook("ch2.indd")})
         Environment.SetEnvironmentVariable("INDESIGN_BOOKS", InBook("book.indb"))
@@ -91,7 +91,7 @@ Public Class JobTests
         Dim copy As String = Path.Combine(newFolder, "ch1.indd"), copy2 As String = Path.Combine(newFolder, "ch2.indd")
         Assert.Equal({copy, copy2}, File.ReadAllLines(Path.Combine(newFolder, "newbook.indb")))
         Assert.Equal({"logo.eps", "map.eps"}, Directory.GetFiles(links).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name))
-        Assert.Equal({Path.Combine(links, "logo.eps"), InBook("photo.tif")}, File.ReadAllLines(copy))
+        Assert.Equal({Path.Combine(links, "logo.eps"), InBook("photo.tif"), InBook("gone.eps")}, File.ReadAllLines(copy))
         Assert.Equal({Path.Combine(links, "logo.eps"), Path.Combine(links, "map.eps")}, File.ReadAllLines(copy2))
         Assert.Equal(source, {File.ReadAllText(InBook("ch1.indd")), File.ReadAllText(InBook("ch2.indd"))})
         Assert.Equal(vbCrLf & "ch1,logo,logo" & vbCrLf & "ch2,logo copy,logo" & vbCrLf & "ch2,map,map",
@@ -139,7 +139,7 @@ Public Class JobTests
         Dim connection As New OleDbConnection With {.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & database}
         Dim cmd As New OleDbCommand With {.Connection = connection}, cmd2 As New OleDbCommand With {.Connection = connection}
         connection.Open()
-        For Each row As String() In {New String() {"logo copy", "A1"}, New String() {"logo", "A1"}, New String() {"map", "B2"}}
+        For Each row As String() In {New String() {"logo copy", "A1"}, New String() {"logo", "A1"}, New String() {"map", "B2"}, New String() {"map old", "C3"}}
             cmd.Parameters.AddWithValue("@name", row(0))
             cmd.Parameters.AddWithValue("@hash", row(1))
             Assert.True(OleSQLCmd(cmd, "INSERT INTO illust (doc, name, hash, path, rename, flag) VALUES ('ch1', ?, ?, '', '', false)"))
@@ -156,6 +156,6 @@ Public Class JobTests
         End While
         reader.Close()
         connection.Close()
-        Assert.Equal({"logo|logo|False", "logo copy|logo|True", "map|map|False"}, rows)
+        Assert.Equal({"logo|logo|False", "logo copy|logo|True", "map|map|False", "map old|map old|False"}, rows)
     End Sub
 End Class
