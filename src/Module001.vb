@@ -62,7 +62,7 @@ Module Module001
         ' Copy_INDDFile hands back the original book when the target .indb already exists. That is
         ' detected here.
         If NewBook.FilePath = Bookobj.FilePath Then
-            MessageBox.Show("ブックの作成ができません" & Chr(13) & Chr(10) & "同名のフォルダが存在しています")
+            MessageBox.Show("ブックの作成ができません" & vbCrLf & "同名のフォルダが存在しています")
             hlDB.Close()
             Exit Sub
         End If
@@ -276,7 +276,7 @@ Module Module001
             ' copied, so its links stay as they are.
             If File.Exists(illFolderPath & "\" & Path.GetFileName(CStr(myReader("path")))) Then
                 If Trim(CStr(myReader("hash"))) <> Trim(GetMD5(illFolderPath & "\" & Path.GetFileName(CStr(myReader("path"))))) Then
-                    Copy_illFile_ReLink = Copy_illFile_ReLink & "･" & Trim(myReader("name").ToString) & "と内容の異なる同名のデータが存在します。" & Doc_of_illfile(CStr(myReader("path")), cmd2) & Chr(13) & Chr(10)
+                    Copy_illFile_ReLink = Copy_illFile_ReLink & "･" & Trim(myReader("name").ToString) & "と内容の異なる同名のデータが存在します。" & Doc_of_illfile(CStr(myReader("path")), cmd2) & vbCrLf
                 End If
             ElseIf File.Exists(CStr(myReader("path"))) Then
                 File.Copy(myReader("path").ToString, illFolderPath & "\" & Path.GetFileName(CStr(myReader("path"))))
@@ -351,7 +351,7 @@ Module Module001
 
                             ' Each relink appends one CSV line: document, old link name, new link
                             ' name.
-                            Form1.csvtext.Text = Form1.csvtext.Text & Chr(13) & Chr(10) & Path.GetFileNameWithoutExtension(DocumentObj.Name) & "," & Trim(name) & "," & Path.GetFileNameWithoutExtension(illustPath)
+                            Form1.csvtext.Text = Form1.csvtext.Text & vbCrLf & Path.GetFileNameWithoutExtension(DocumentObj.Name) & "," & Trim(name) & "," & Path.GetFileNameWithoutExtension(illustPath)
 
                             ' Stop at the first target that exists in Links.
                             Exit While
