@@ -89,8 +89,7 @@ Module Module001
     Function Create_mdb(ByVal mdbPath As String) As Boolean
         Create_mdb = False
 
-        Const cnstSqlStr_Connect As String = "Provider=Microsoft.Jet.OLEDB.4." & _
-        "0;Data Source="
+        Const cnstSqlStr_Connect As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source="
 
         Dim MssqlCnt As String = cnstSqlStr_Connect & mdbPath
 
