@@ -91,8 +91,6 @@ Module Module001
 
         Const cnstSqlStr_Connect As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source="
 
-        Dim MssqlCnt As String = cnstSqlStr_Connect & mdbPath
-
         Dim Cat As ADOX.Catalog
         Try
             ' Catalog.Create fails if the file exists, so a leftover from an earlier run is
@@ -102,7 +100,7 @@ Module Module001
             End If
 
             Cat = New ADOX.Catalog
-            Call Cat.Create(MssqlCnt)
+            Call Cat.Create(cnstSqlStr_Connect & mdbPath)
 
 
             'テーブル生成---------------------------------------------------------
