@@ -412,9 +412,7 @@ Module Module001
 
         If File.Exists(FilePath) Then
             '引数に指定されたファイルのハッシュ値を求める
-            Dim fmNormal As System.IO.FileMode = System.IO.FileMode.Open
-            Dim faRead As System.IO.FileAccess = System.IO.FileAccess.Read
-            Dim fileStrm As New System.IO.FileStream(FilePath, fmNormal, faRead)
+            Dim fileStrm As New System.IO.FileStream(FilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
             Dim hash() As Byte = objMD5.ComputeHash(fileStrm)
             fileStrm.Close()
 
@@ -422,7 +420,7 @@ Module Module001
             For Each bt As Byte In hash
                 ' Hex gives no leading zero, so byte 0x0A becomes "A" and bytes 0A FF give "AFF".
                 ' This is still consistent, because every stored and compared hash is built here.
-                strHash += Hex(bt.ToString)
+                strHash += Hex(bt)
             Next
         Else
             ' A missing file gives Nothing. Get_IllustHashCode stores "" for it.
