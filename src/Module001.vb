@@ -442,7 +442,7 @@ Module Module001
             ' Only consecutive repeats are skipped, because the query has no ORDER BY. Example
             ' output: " * 対象ドキュメント:ch1,ch2,".
             If preDoc <> Trim(myReader("doc").ToString) Then
-                Doc_of_illfile = Doc_of_illfile & "" & Trim(myReader("doc").ToString) & ","
+                Doc_of_illfile = Doc_of_illfile & Trim(myReader("doc").ToString) & ","
             End If
             preDoc = Trim(myReader("doc").ToString)
         End While
